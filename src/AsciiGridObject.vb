@@ -104,7 +104,7 @@ Public Class AsciiGridObject
             End If
 
             ' open the output binary file
-            stream2 = New IO.FileStream(OutFileName, IO.FileMode.OpenOrCreate)
+            stream2 = New IO.FileStream(OutFileName, IO.FileMode.Create)
             writer2 = New IO.BinaryWriter(stream2)
 
 
@@ -161,7 +161,7 @@ Public Class AsciiGridObject
                             "legend cats : 0"
             Dim rdcFn As String = RemoveFileExtension(OutFileName) & ".rdc"
 
-            Dim rdcFs As New IO.FileStream(rdcFn, IO.FileMode.OpenOrCreate)
+            Dim rdcFs As New IO.FileStream(rdcFn, IO.FileMode.Create)
             Dim rdcwriter2 As New IO.StreamWriter(rdcFs)
             rdcwriter2.Write(rdcFileString)
             rdcwriter2.Close()
@@ -297,7 +297,7 @@ Public Class AsciiGridObject
             Dim row As Integer
             Dim col As Integer
 
-            stream2 = New IO.FileStream(OutFileName, IO.FileMode.OpenOrCreate)
+            stream2 = New IO.FileStream(OutFileName, IO.FileMode.Create)
             writer2 = New IO.StreamWriter(stream2)
 
             ' Write info box to new file

@@ -98,4 +98,21 @@ Public Class AsciiGridObjectTests
 
         Assert.EndsWith("NODATA_value -9999" & vbCrLf & "3 -4 70 " & vbCrLf, IO.File.ReadAllText(asc))
     End Sub
+
+    <Fact>
+    Public Sub SavingOverLongerFilesLeavesOnlyTheNewContent()
+        Dim src As String = WriteFile("small.asc", "ncols 1" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & _
+                                      "cellsize 1" & vbLf & "5" & vbLf)
+        Dim rst As String = WriteFile("out.rst", New String("x"c, 2000))
+        WriteFile("out.rdc", New String("x"c, 2000))
+        Dim asc As String = WriteFile("out.asc", New String("x"c, 2000))
+        Dim ascii As New AsciiGridObject
+
+        ascii.ExportAsciiGrid(src, rst, AsciiGridObject.DataTypeEnum.Float)
+        ascii.ImportFromIdrisi(rst, asc)
+
+        Assert.Equal(4, IO.File.ReadAllBytes(rst).Length)
+        Assert.EndsWith("legend cats : 0", IO.File.ReadAllText(IO.Path.ChangeExtension(rst, ".rdc")))
+        Assert.EndsWith("NODATA_value -9999" & vbCrLf & "5 " & vbCrLf, IO.File.ReadAllText(asc))
+    End Sub
 End Class
