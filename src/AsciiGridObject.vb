@@ -114,8 +114,8 @@ Public Class AsciiGridObject
 
 
                 ' find min and max
-                If KVal > MaxVal Then MaxVal = KVal
-                If KVal < MinVal Then MinVal = KVal
+                If CellCount = 0 Or KVal > MaxVal Then MaxVal = KVal
+                If CellCount = 0 Or KVal < MinVal Then MinVal = KVal
 
                 ' save as float or Int16 (2byte integer)
                 If DType = DataTypeEnum.Float Then writer2.Write(CType(KVal, Single))

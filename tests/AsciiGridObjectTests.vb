@@ -31,6 +31,7 @@ Public Class AsciiGridObjectTests
         Assert.Equal("rows        : 2", rdc(5))
         Assert.Equal("max. X      : 1060", rdc(10))
         Assert.Equal("max. Y      : 2060", rdc(12))
+        Assert.Equal({"min. value  : " & CDbl(120.5).ToString, "max. value  : 410", "display min : " & CDbl(120.5).ToString, "display max : 410"}, rdc.Skip(15).Take(4))
         Assert.Equal("legend cats : 0", rdc(23))
     End Sub
 
@@ -43,7 +44,9 @@ Public Class AsciiGridObjectTests
         Assert.Equal(2, New AsciiGridObject().ExportAsciiGrid(src, rst, AsciiGridObject.DataTypeEnum.Int))
 
         Assert.Equal(New Byte() {&HF9, &HFF, &HFE, &HFF}, IO.File.ReadAllBytes(rst))
-        Assert.Equal("data type   : integer", RdcLines(rst)(2))
+        Dim rdc As String() = RdcLines(rst)
+        Assert.Equal("data type   : integer", rdc(2))
+        Assert.Equal({"min. value  : -7", "max. value  : -2"}, rdc.Skip(15).Take(2))
     End Sub
 
     <Fact>
