@@ -38,6 +38,7 @@ Public Class AsciiGridObject
                 MsgBox("Bad *.asc file format! " & vbCrLf & _
                     "Line 1 starts with " & word.ToString & vbCrLf & _
                     "File must start with ""ncols"".")
+                reader.Close()
                 Exit Function
             Else
                 word = ReadWord(reader)
@@ -50,6 +51,7 @@ Public Class AsciiGridObject
                 MsgBox("error on line 2 of *.asc file! " & vbCrLf & _
                  "Line 2 starts with " & word.ToString & vbCrLf & _
                  "Line 2 must start with ""nrows"".")
+                reader.Close()
                 Exit Function
             Else
                 word = ReadWord(reader)
@@ -62,6 +64,7 @@ Public Class AsciiGridObject
                 MsgBox("error on line 3 of *.asc file! " & vbCrLf & _
                     "Line 3 starts with " & word.ToString & vbCrLf & _
                     "Line 3 must start with ""xllcorner"".")
+                reader.Close()
                 Exit Function
             Else
                 word = ReadWord(reader)
@@ -74,6 +77,7 @@ Public Class AsciiGridObject
                 MsgBox("error on line 4 of *.asc file! " & vbCrLf & _
                     "Line 4 starts with " & word.ToString & vbCrLf & _
                     "Line 4 must start with ""yllcorner"".")
+                reader.Close()
                 Exit Function
             Else
                 word = ReadWord(reader)
@@ -86,6 +90,7 @@ Public Class AsciiGridObject
                 MsgBox("error on line 5 of *.asc file! " & vbCrLf & _
                     "Line 5 starts with " & word.ToString & vbCrLf & _
                     "Line 5 must start with ""cellsize"".")
+                reader.Close()
                 Exit Function
             Else
                 word = ReadWord(reader)
@@ -174,6 +179,9 @@ Public Class AsciiGridObject
             If stream2 IsNot Nothing Then stream2.Close()
         Catch ex As Exception
             MsgBox(ex.Message)
+            If reader IsNot Nothing Then reader.Close()
+            If writer2 IsNot Nothing Then writer2.Close()
+            If stream2 IsNot Nothing Then stream2.Close()
         End Try
         Return CellCount
     End Function
@@ -289,7 +297,7 @@ Public Class AsciiGridObject
 
             ' reader2 keeps this source stream, so stream2 can be reused for the output file.
             ' Closing reader2 closes the source stream.
-            stream2 = New IO.FileStream(SrcFileName, IO.FileMode.OpenOrCreate)
+            stream2 = New IO.FileStream(SrcFileName, IO.FileMode.Open, IO.FileAccess.Read)
             reader2 = New IO.BinaryReader(stream2)
 
             Dim BoxVal As Short

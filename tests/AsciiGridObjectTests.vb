@@ -61,7 +61,10 @@ Public Class AsciiGridObjectTests
                   "min. X      : 100" & vbCrLf & "min. Y      : 200" & vbCrLf & "resolution  : 10" & vbCrLf)
         Dim asc As String = IO.Path.Combine(Dir, "ls.asc")
 
-        Assert.Equal(4, New AsciiGridObject().ImportFromIdrisi(rst, asc))
+        ' the source is also open in a viewer, which lets others read it
+        Using viewer As New IO.FileStream(rst, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+            Assert.Equal(4, New AsciiGridObject().ImportFromIdrisi(rst, asc))
+        End Using
 
         Assert.Equal("ncols 2" & vbCrLf & "nrows 2" & vbCrLf & "xllcorner 100" & vbCrLf & "yllcorner 200" & vbCrLf & _
                      "cellsize 10" & vbCrLf & "NODATA_value -9999" & vbCrLf & "0.5 64.9 " & vbCrLf & "65 65 " & vbCrLf, _
