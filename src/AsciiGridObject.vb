@@ -192,7 +192,7 @@ Public Class AsciiGridObject
 
         Dim reader2 As IO.BinaryReader
         Dim DType As AsciiGridObject.DataTypeEnum
-        Dim rdcFileString As String
+        Dim ascHeaderString As String
         Dim stream2 As IO.FileStream
         Dim writer2 As IO.StreamWriter
         Dim rdcreader As IO.StreamReader
@@ -203,7 +203,7 @@ Public Class AsciiGridObject
         Dim word As String
 
         Dim MaxX As Double = 0
-        Dim MinY As Double = 0
+        Dim MaxY As Double = 0
 
         Try
             ' find the info file that belongs to the source file
@@ -273,7 +273,7 @@ Public Class AsciiGridObject
                 ' find max. Y to verify correct calculations
                 If line.IndexOf("max. Y") >= 0 Then
                     word = ReadRdcValue(line)
-                    MinY = String2Double(word)
+                    MaxY = String2Double(word)
                 End If
 
                 ' find cellsize:
@@ -285,7 +285,7 @@ Public Class AsciiGridObject
 
             ' ToString follows the current culture, so a "," decimal separator is replaced with
             ' "." to keep the text output culture-independent.
-            rdcFileString = "ncols " & m_ncols.ToString & vbCrLf & _
+            ascHeaderString = "ncols " & m_ncols.ToString & vbCrLf & _
                 "nrows " & m_nrows.ToString & vbCrLf & _
                 "xllcorner " & m_xllcorner.ToString.Replace(",", ".") & vbCrLf & _
                 "yllcorner " & m_yllcorner.ToString.Replace(",", ".") & vbCrLf & _
@@ -310,7 +310,7 @@ Public Class AsciiGridObject
 
             ' Write info box to new file
             If DType = AsciiGridObject.DataTypeEnum.Int Then
-                writer2.Write(rdcFileString)
+                writer2.Write(ascHeaderString)
                 ' write box value to new file
                 For row = 0 To m_nrows - 1
                     For col = 0 To m_ncols - 1
@@ -324,7 +324,7 @@ Public Class AsciiGridObject
             End If
 
             If DType = AsciiGridObject.DataTypeEnum.Float Then
-                writer2.Write(rdcFileString)
+                writer2.Write(ascHeaderString)
                 ' write box value to new file
                 For row = 0 To m_nrows - 1
                     For col = 0 To m_ncols - 1
@@ -412,12 +412,12 @@ Public Class AsciiGridObject
     ''' Everything from the last dot onward is dropped, so "a.b.rst" gives "a.b".
     ''' </summary>
     Public Shared Function RemoveFileExtension(ByVal FileString As String) As String
-        Dim Colonpos As Integer
+        Dim DotPos As Integer
         Dim ReturnVal As String
 
-        Colonpos = FileString.LastIndexOf(".")
+        DotPos = FileString.LastIndexOf(".")
 
-        ReturnVal = FileString.Substring(0, Colonpos)
+        ReturnVal = FileString.Substring(0, DotPos)
         Return ReturnVal
 
     End Function
