@@ -36,7 +36,7 @@ Public Class AsciiGridObject
             ' fixed order. An early Exit Function returns 0, the default Integer value.
             If word.ToLower <> "ncols" Then
                 MsgBox("Bad *.asc file format! " & vbCrLf & _
-                    "Line 1 starts with " & word.ToString & vbCrLf & _
+                    "Line 1 starts with " & word & vbCrLf & _
                     "File must start with ""ncols"".")
                 reader.Close()
                 Exit Function
@@ -49,7 +49,7 @@ Public Class AsciiGridObject
             word = ReadWord(reader)
             If word.ToLower <> "nrows" Then
                 MsgBox("error on line 2 of *.asc file! " & vbCrLf & _
-                 "Line 2 starts with " & word.ToString & vbCrLf & _
+                 "Line 2 starts with " & word & vbCrLf & _
                  "Line 2 must start with ""nrows"".")
                 reader.Close()
                 Exit Function
@@ -62,7 +62,7 @@ Public Class AsciiGridObject
             word = ReadWord(reader)
             If word.ToLower <> "xllcorner" Then
                 MsgBox("error on line 3 of *.asc file! " & vbCrLf & _
-                    "Line 3 starts with " & word.ToString & vbCrLf & _
+                    "Line 3 starts with " & word & vbCrLf & _
                     "Line 3 must start with ""xllcorner"".")
                 reader.Close()
                 Exit Function
@@ -75,7 +75,7 @@ Public Class AsciiGridObject
             word = ReadWord(reader)
             If word.ToLower <> "yllcorner" Then
                 MsgBox("error on line 4 of *.asc file! " & vbCrLf & _
-                    "Line 4 starts with " & word.ToString & vbCrLf & _
+                    "Line 4 starts with " & word & vbCrLf & _
                     "Line 4 must start with ""yllcorner"".")
                 reader.Close()
                 Exit Function
@@ -88,7 +88,7 @@ Public Class AsciiGridObject
             word = ReadWord(reader)
             If word.ToLower <> "cellsize" Then
                 MsgBox("error on line 5 of *.asc file! " & vbCrLf & _
-                    "Line 5 starts with " & word.ToString & vbCrLf & _
+                    "Line 5 starts with " & word & vbCrLf & _
                     "Line 5 must start with ""cellsize"".")
                 reader.Close()
                 Exit Function
@@ -413,12 +413,10 @@ Public Class AsciiGridObject
     ''' </summary>
     Public Shared Function RemoveFileExtension(ByVal FileString As String) As String
         Dim DotPos As Integer
-        Dim ReturnVal As String
 
         DotPos = FileString.LastIndexOf(".")
 
-        ReturnVal = FileString.Substring(0, DotPos)
-        Return ReturnVal
+        Return FileString.Substring(0, DotPos)
 
     End Function
 
@@ -432,8 +430,7 @@ Public Class AsciiGridObject
 
         Dim IsNegative As Boolean = False
 
-        Dim DecSepchars As String = ".,"
-        Dim DecSeps As Char() = DecSepchars.ToCharArray
+        Dim DecSeps As Char() = ".,".ToCharArray
 
         Dim parts As String()
         Dim BeforeDec As String
@@ -457,7 +454,7 @@ Public Class AsciiGridObject
                 ' The fraction is the digits after the separator divided by 10 to the power of
                 ' their count. For example, "25" gives 25 / 100 = 0.25, so "-12.25" becomes -(12 +
                 ' 0.25) = -12.25.
-                FractionVal = System.Math.Abs(CDbl(AfterDec) / (10 ^ CDbl(AfterDec.Length)))
+                FractionVal = System.Math.Abs(CDbl(AfterDec) / (10 ^ AfterDec.Length))
             End If
             ReturnVal = System.Math.Abs(ReturnVal) + FractionVal
             If IsNegative Then ReturnVal = -ReturnVal

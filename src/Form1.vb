@@ -118,7 +118,7 @@ Public Class Form1
     End Sub
 
     Private Sub btnLs2Asc_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLs2Asc.Click
-        Dim nbValues As String = 0
+        Dim nbValues As Integer = 0
         Dim sourceFile As String
         Dim destFile As String
 
